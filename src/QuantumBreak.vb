@@ -266,6 +266,10 @@ Public Class QuantumBreak
 
 #End Region
 
+    Private Function getScriptname() As String
+        Return scriptId
+    End Function
+
     Private Sub updateCamera()
 
         ' In view mode 4 the game's camera is used. Otherwise a script camera copies the gameplay
