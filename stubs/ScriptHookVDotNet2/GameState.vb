@@ -85,10 +85,13 @@ Namespace GTA
             For Each e As Entity In Entities
                 e.Position += e.Velocity * dt
                 Dim rest As Single = GroundZ + If(TypeOf e Is Ped, PedHeight, 0)
+                If e.Position.Z > rest Then e.Velocity.Z -= 9.8F * dt
                 If e.Position.Z < rest Then
                     e.Position.Z = rest
                     If e.Velocity.Z < 0 Then e.Velocity.Z = 0
                 End If
+                ' Peds on the ground come to a stop within about 0.2 s of game time unless moved again.
+                If TypeOf e Is Ped AndAlso e.Position.Z <= rest Then e.Velocity *= System.Math.Max(0, 1 - 5 * dt)
                 For Each key As String In e.Anims.Keys.ToArray()
                     Dim a As AnimState = e.Anims(key)
                     a.Time += dt * a.Speed
