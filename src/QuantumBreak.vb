@@ -389,6 +389,7 @@ Public Class QuantumBreak
             attack.bDamageCars = False
             attack.extraAttackerPush = 200
             attack.radius = 1.5
+            meleeAttacks.Add(attack)
 
             attack = New THelper.TMeleeAttack(Game.Player.Character)
             attack.anim = "vehicle_kick"
@@ -1383,7 +1384,7 @@ Public Class QuantumBreak
                         ptfx_triggerOnEntity(weaponProp, "muz_assault_rifle", "scr_fbi5a", weaponProp.GetOffsetFromWorldCoords(vFxWepHash), Vector3.Zero, 1)
                         If playerWeapGroup = 860033945 Then
                             playSoundFromEntity(-1, "JB700_GUN_PLAYER_MASTER", weaponProp, "")
-                        ElseIf playerWeapGroup = 2725924767L OrElse playerWeapGroup = 1159398588 OrElse playerWeapGroup = 3352383570L Then
+                        ElseIf playerWeapGroup = -1569042529 OrElse playerWeapGroup = 1159398588 OrElse playerWeapGroup = -942583726 Then
                             playSoundFromEntity(-1, "Pimp_Gunshot", weaponProp, "CAR_STEAL_2_SOUNDSET")
                         Else
                             playSoundFromEntity(-1, "Pimp_Gunshot_Mic", weaponProp, "CAR_STEAL_2_SOUNDSET")

@@ -100,10 +100,10 @@ Public Class TMenu
             'Search-On-Keypress support
             If bSearchOnKeypress Then
                 ' ChrW turns the key code straight into a character, so letter keys arrive as
-                ' uppercase and digit keys as '0'-'9'. NumPad keys (96-105) become '`' and
-                ' lowercase letters, so with search on they also extend the search text.
+                ' uppercase and digit keys as '0'-'9'. Only those extend the search text; NumPad
+                ' keys (96-105) would become '`' and lowercase letters.
                 Dim c As Char = ChrW(e)
-                If Char.IsLetter(c) OrElse Char.IsNumber(c) Then
+                If (c >= "A"c AndAlso c <= "Z"c) OrElse (c >= "0"c AndAlso c <= "9"c) Then
                     searchText = searchText & c
                     Dim bFound As Boolean = False
                     ' Lowercased so matching is case-insensitive.
@@ -161,15 +161,15 @@ Public Class TMenu
             ElseIf e = Keys.NumPad2 OrElse (e = Keys.Down AndAlso bUpDownSupport) OrElse e = Keys.Next Then
                 index += 1
 
-                ' Moving past the last visible row sets index back to 0 and shifts the window by
-                ' one. For example, with 10 items and 25 rows, index 10 gives 10 - 0 > 9, so index
-                ' becomes 0 and firstVisibleItemIndex becomes 1, which is over Max(0, -16) and
-                ' resets to 0.
+                ' Moving past the last visible row shifts the window by one; moving past the last
+                ' item goes back to the top. For example, with 30 items and 25 rows, index 25
+                ' gives firstVisibleItemIndex 1, index 29 gives 5 (the last page, as the Up wrap
+                ' shows it), and index 30 sets both back to 0.
                 If index - firstVisibleItemIndex > Math.Min(itens.Count - 1, maxItensOnScreen - 1) Then
-                    index = 0
                     firstVisibleItemIndex += 1
 
-                    If firstVisibleItemIndex > Math.Max(0, itens.Count - maxItensOnScreen - 1) Then
+                    If index > itens.Count - 1 Then
+                        index = 0
                         firstVisibleItemIndex = 0
                     End If
                 End If

@@ -56,7 +56,7 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub Menu_UpWrapsToTheLastPageAndDownPastTheWindowRestarts()
+    Public Sub Menu_UpWrapsToTheLastPageAndDownScrollsThenRestarts()
         Dim menu As TMenu = menuOf(30)
         Assert.Equal(25, drawnItems(menu).Count)
 
@@ -70,6 +70,12 @@ Public Class LibraryTests
         menu.keyDown(Keys.NumPad2)
         Assert.Equal(0, menu.index)
         Assert.Equal(25, drawnItems(menu).Count)
+
+        ' Down past the bottom row scrolls the window one row and keeps the next item selected.
+        For i As Integer = 1 To 25
+            menu.keyDown(Keys.NumPad2)
+        Next
+        Assert.Equal({"Item 25", "Item 1"}, {menu.selectedItem().caption, drawnItems(menu).First()})
 
         menu.bLoopList = False
         menu.index = 0
@@ -113,6 +119,9 @@ Public Class LibraryTests
             menu.keyDown(Keys.Back)
         Next
         menu.keyDown(Keys.E)
+        Assert.Equal(0, menu.index)
+        ' NumPad5 only selects; it does not type an "e" that would find "Speed".
+        menu.keyDown(Keys.NumPad5)
         Assert.Equal(0, menu.index)
     End Sub
 
