@@ -120,6 +120,8 @@ Public Class QuantumBreak
                                         ' triggers it. A ped on foot must be closer than 2.
                                         If Exists(nearbyPed.CurrentVehicle) OrElse nearbyPed.Position.DistanceTo(obj.Position) < 2 Then
                                             explode()
+                                            ' Arming returns here; one more ped must not set it off.
+                                            Exit For
                                         End If
                                     End If
                                 Next

@@ -126,6 +126,8 @@ Public Class TMenu
                             End If
                         Next
                     End If
+                    ' The window moves only as far as it takes to show the match.
+                    firstVisibleItemIndex = Math.Min(index, Math.Max(firstVisibleItemIndex, index - maxItensOnScreen + 1))
                     ' menuTick clears the search text 1 s after the last keystroke.
                     searchTimer = Now()
                 ElseIf e = Keys.Back Then
@@ -176,7 +178,9 @@ Public Class TMenu
 
                 Return menuResult.navigate
             ElseIf e = Keys.NumPad5 OrElse e = Keys.Enter Then
-                ' Selecting the "close" item closes the menu but still returns its answerMode.
+                ' Selecting the "close" item closes the menu but still returns its answerMode. An
+                ' empty menu has nothing to select.
+                If selectedItem() Is Nothing Then Return menuResult.none
                 If selectedItem().name = "close" Then closeMenu()
                 Return itens(index).answerMode
             ElseIf e = Keys.NumPad0 Then

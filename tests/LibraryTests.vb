@@ -99,6 +99,8 @@ Public Class LibraryTests
         menu.showMenu()
         menu.keyDown(Keys.NumPad0)
         Assert.False(menu.bMenuOn)
+
+        Assert.Equal(TMenu.menuResult.none, menuOf(0).keyDown(Keys.Enter))
     End Sub
 
     <Fact>
@@ -123,6 +125,13 @@ Public Class LibraryTests
         ' NumPad5 only selects; it does not type an "e" that would find "Speed".
         menu.keyDown(Keys.NumPad5)
         Assert.Equal(0, menu.index)
+
+        ' A match below the window scrolls it into view.
+        menu = menuOf(30)
+        menu.bSearchOnKeypress = True
+        menu.keyDown(Keys.D2)
+        menu.keyDown(Keys.D8)
+        Assert.Contains("Item 28", drawnItems(menu))
     End Sub
 
     <Fact>

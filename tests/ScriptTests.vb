@@ -249,7 +249,11 @@ Public Class ScriptTests
         press(Keys.T)
         waitMs(3500)
         Dim walker As New Ped With {.Position = New Vector3(-3, 1, 1)}
-        waitMs(2000)
+        Dim second As New Ped With {.Position = New Vector3(-3, -1, 1)}
+        ' Two peds in one scan only arm the mine; it goes off 1000 ms later.
+        waitMs(500)
+        Assert.Empty(GameState.Explosions)
+        waitMs(1500)
 
         Dim blast As GameState.Explosion = GameState.Explosions.Single()
         Assert.Equal(ExplosionType.StickyBomb, blast.Type)
