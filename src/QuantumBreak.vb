@@ -1290,16 +1290,16 @@ Public Class QuantumBreak
 
             Dim weaponOut As New OutputArgument()
             Native.Function.Call(Hash.GET_CURRENT_PED_WEAPON, New InputArgument() {Game.Player.Character, weaponOut, 1})
-            Dim wheapon As Integer = weaponOut.GetResult(Of Integer)
-            Dim validWeapons As String = "(-728555052)(-1609580060)(-1569042529)(1548507267)(-37788308)(1595662460)"
+            Dim weaponType As Integer = weaponOut.GetResult(Of Integer)
+            Dim skippedGroups As String = "(-728555052)(-1609580060)(-1569042529)(1548507267)(-37788308)(1595662460)"
 
             Dim playerWeap As Weapon = Game.Player.Character.Weapons.Current
 
-            Dim playerWeapGroup As Integer = Native.Function.Call(Of Integer)(Hash.GET_WEAPONTYPE_GROUP, wheapon)
+            Dim playerWeapGroup As Integer = Native.Function.Call(Of Integer)(Hash.GET_WEAPONTYPE_GROUP, weaponType)
 
             ' Weapon groups in this list get no scripted shots, except the minigun and the
             ' railgun.
-            If validWeapons.Contains("(" & playerWeapGroup.ToString & ")") Then
+            If skippedGroups.Contains("(" & playerWeapGroup.ToString & ")") Then
 
                 If Not (playerWeap.Hash = WeaponHash.Minigun OrElse playerWeap.Hash = WeaponHash.Railgun) Then Return
             End If
@@ -1338,14 +1338,14 @@ Public Class QuantumBreak
             ' Railgun and RPG fire at most once per 1000 ms.
             If (playerWeap.Hash = WeaponHash.Railgun OrElse playerWeap.Hash = WeaponHash.RPG) AndAlso Now.Subtract(lastShotTime).TotalMilliseconds < 1000 Then Return
 
-            Dim vFxWepHash As Vector3 = Vector3.Zero
+            Dim muzzlePos As Vector3 = Vector3.Zero
 
             Dim posStart As Vector3 = GameplayCamera.Position
             Dim posEnd As Vector3 = aimTarget
 
             ' The asset is only requested here. The shot below is still attempted on this tick.
-            If Not Native.Function.Call(Of Boolean)(Hash.HAS_WEAPON_ASSET_LOADED, wheapon) Then
-                Native.Function.Call(Hash.REQUEST_WEAPON_ASSET, wheapon, 31, False)
+            If Not Native.Function.Call(Of Boolean)(Hash.HAS_WEAPON_ASSET_LOADED, weaponType) Then
+                Native.Function.Call(Hash.REQUEST_WEAPON_ASSET, weaponType, 31, False)
             End If
 
             Native.Function.Call(Hash.SET_PED_SHOOTS_AT_COORD, Game.Player.Character, aimTarget.X, aimTarget.Y, aimTarget.Z, 0)
@@ -1357,12 +1357,12 @@ Public Class QuantumBreak
 
             If Exists(weaponProp) Then
 
-                vFxWepHash = getEntityBoneCoord(weaponProp, "Gun_Muzzle")
+                muzzlePos = getEntityBoneCoord(weaponProp, "Gun_Muzzle")
 
                 ' A zero bone coordinate means no muzzle bone was found. Bullets then start 1 unit
                 ' in front of the prop, and no muzzle flash or sound is played.
-                If vFxWepHash <> Vector3.Zero Then
-                    posStart = vFxWepHash
+                If muzzlePos <> Vector3.Zero Then
+                    posStart = muzzlePos
                 Else
                     posStart = weaponProp.GetOffsetInWorldCoords(Vector3.RelativeFront)
                 End If
@@ -1370,7 +1370,7 @@ Public Class QuantumBreak
                 If Now.Subtract(lastShotTime).TotalMilliseconds > fireInterval Then
 
                     Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New InputArgument() {posStart.X, posStart.Y, posStart.Z, posEnd.X, posEnd.Y, posEnd.Z, True, True,
-                                                                                          wheapon, Game.Player.Character, True, True, 100.0})
+                                                                                          weaponType, Game.Player.Character, True, True, 100.0})
 
 
                     lastShotTime = Now
@@ -1382,8 +1382,8 @@ Public Class QuantumBreak
                         scriptCamera.Rotation += New Vector3(rng.NextDouble * 0.15, rng.NextDouble * 0.15, rng.NextDouble * 0.15)
                     End If
 
-                    If vFxWepHash <> Vector3.Zero Then
-                        ptfx_triggerOnEntity(weaponProp, "muz_assault_rifle", "scr_fbi5a", weaponProp.GetOffsetFromWorldCoords(vFxWepHash), Vector3.Zero, 1)
+                    If muzzlePos <> Vector3.Zero Then
+                        ptfx_triggerOnEntity(weaponProp, "muz_assault_rifle", "scr_fbi5a", weaponProp.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero, 1)
                         If playerWeapGroup = 860033945 Then
                             playSoundFromEntity(-1, "JB700_GUN_PLAYER_MASTER", weaponProp, "")
                         ElseIf playerWeapGroup = -1569042529 OrElse playerWeapGroup = 1159398588 OrElse playerWeapGroup = -942583726 Then
@@ -1395,7 +1395,7 @@ Public Class QuantumBreak
                         If playerWeap.Group <> 860033945 Then
 
                             For i As Integer = 1 To 7
-                                draw3dLine(vFxWepHash + Vector3.WorldUp * 0.0035, aimTarget, 255, 255, 50, 100)
+                                draw3dLine(muzzlePos + Vector3.WorldUp * 0.0035, aimTarget, 255, 255, 50, 100)
                             Next
                         End If
 
