@@ -1015,7 +1015,7 @@ Public Class QuantumBreak
                     ' Keeps the player about 0.95 above the ground hit. At 1.05 above, heightDiff
                     ' is -0.1, and the three negatives cancel, so the push is down by 1 *
                     ' timeScale. Below 0.95 the push is upward.
-                    Dim heightDiff As Double = 0.95 - CDec(Game.Player.Character.Position.Z - groundRay.HitCoords.Z)
+                    Dim heightDiff As Double = 0.95 - (Game.Player.Character.Position.Z - groundRay.HitCoords.Z)
 
                     Game.Player.Character.Velocity = Game.Player.Character.Velocity + Vector3.WorldDown * CSng(heightDiff) * CSng(timeScale) * -10.0F
                 End If
@@ -1341,7 +1341,6 @@ Public Class QuantumBreak
             Dim muzzlePos As Vector3 = Vector3.Zero
 
             Dim posStart As Vector3 = GameplayCamera.Position
-            Dim posEnd As Vector3 = aimTarget
 
             ' The asset is only requested here. The shot below is still attempted on this tick.
             If Not Native.Function.Call(Of Boolean)(Hash.HAS_WEAPON_ASSET_LOADED, weaponType) Then
@@ -1369,7 +1368,7 @@ Public Class QuantumBreak
 
                 If Now.Subtract(lastShotTime).TotalMilliseconds > fireInterval Then
 
-                    Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New InputArgument() {posStart.X, posStart.Y, posStart.Z, posEnd.X, posEnd.Y, posEnd.Z, True, True,
+                    Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New InputArgument() {posStart.X, posStart.Y, posStart.Z, aimTarget.X, aimTarget.Y, aimTarget.Z, True, True,
                                                                                           weaponType, Game.Player.Character, True, True, 100.0})
 
 
@@ -1480,8 +1479,7 @@ Public Class QuantumBreak
 
             play3DSound(startSounds(rng.Next(0, startSounds.Count)), GameplayCamera.Position, False, True, 0.5, 25, 10000, 100)
 
-            Dim vis As String = "underwater"
-            changeTimeCycle(vis, 1)
+            changeTimeCycle("underwater", 1)
 
             setTimeCycleForce(timeCycleStrength)
 
