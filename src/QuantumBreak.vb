@@ -615,7 +615,7 @@ Public Class QuantumBreak
 
             ' Weapons in the first three groups, and in the fourth group anything but the four
             ' throwables, don't count as aiming.
-            Dim canAim As Boolean = Not (weapGroup = -1609580060 OrElse weapGroup = -728555052 OrElse weapGroup = 1595662460 OrElse
+            Dim canAim As Boolean = Not (weapGroup = WeaponGroup.Unarmed OrElse weapGroup = -728555052 OrElse weapGroup = 1595662460 OrElse
                 (weapGroup = 1548507267 AndAlso currentWeapon.Hash <> WeaponHash.Grenade AndAlso currentWeapon.Hash <> WeaponHash.Molotov AndAlso
                  currentWeapon.Hash <> WeaponHash.StickyBomb AndAlso currentWeapon.Hash <> WeaponHash.ProximityMine))
 
@@ -1308,7 +1308,7 @@ Public Class QuantumBreak
 
             ' fireInterval is the number of milliseconds between scripted shots. One group is left
             ' entirely to the game.
-            If playerWeapGroup = 416676503 Then
+            If playerWeapGroup = WeaponGroup.Pistol Then
 
                 fireInterval = 1000
 

@@ -217,7 +217,7 @@ Public Class TMenu
         ' Only the default (empty) Color is replaced. A transparent colour made by FromArgb is
         ' kept.
         If col = Nothing Then col = Color.Black
-        GTA.Native.Function.Call(CType(4206795403398567152UL, Hash), xPerc, yPerc, wPerc, hPerc, col.R, col.G, col.B, col.A)
+        GTA.Native.Function.Call(Hash.DRAW_RECT, xPerc, yPerc, wPerc, hPerc, col.R, col.G, col.B, col.A)
     End Sub
 
     Shared Sub drawText(sText As String, xPerc As Double, yPerc As Double, Optional col As Color = Nothing, Optional centered As Boolean = False, Optional dropShadow As Boolean = True, Optional sizeCoef As Double = 0.3,
@@ -234,8 +234,8 @@ Public Class TMenu
         End If
         GTA.Native.Function.Call(CType(4906112297440653222UL, Hash), 0, 0, 0, 0, 0)
         GTA.Native.Function.Call(CType(2736978246810207435UL, Hash), "STRING")
-        GTA.Native.Function.Call(CType(7789129354908300458UL, Hash), sText)
-        GTA.Native.Function.Call(CType(14772192000654010967UL, Hash), xPerc, yPerc)
+        GTA.Native.Function.Call(Hash._ADD_TEXT_COMPONENT_STRING, sText)
+        GTA.Native.Function.Call(Hash._DRAW_TEXT, xPerc, yPerc)
     End Sub
 
     Public maxItensOnScreen As Integer = 25
