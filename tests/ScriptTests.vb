@@ -5,7 +5,7 @@ Imports GTA.Native
 Imports Xunit
 
 ''' <summary>
-''' The script's jobs, run through QuantumBreak as the game runs it.
+''' What the script does, run through QuantumBreak as the game runs it.
 ''' </summary>
 Public Class ScriptTests
 
